@@ -676,11 +676,10 @@ Public Class TransActLIB
     ''' </summary>
     Public Sub IniciarComponente()
         If IsNothing(ISOTransAct) Then
-            ' If the ProgID is not registered, GetTypeFromProgID returns Nothing and
-            ' CreateInstance throws. This method has no handler, so that exception reaches the
-            ' caller.
-            TipoTS = System.Type.GetTypeFromProgID("TransAct.ISOTransAct")
-            ISOTransAct = Activator.CreateInstance(TipoTS)
+            ' If no class has the ProgID or full name TransAct.ISOTransAct, CreateObject throws.
+            ' This method has no handler, so that exception reaches the caller.
+            ISOTransAct = CreateObject("TransAct.ISOTransAct")
+            TipoTS = ISOTransAct.GetType()
             GrabarLog("IniciarComponente - Iniciar Instancia ISOTransAct")
         Else
             GrabarLog("IniciarComponente - Utilizando Instancia ISOTransAct")
