@@ -120,7 +120,6 @@ Public Class TransActLIBTests
     <Fact>
     Public Sub ProcesarCierre_CierraElLote()
         TransAct.ProcesarCierre()
-        Dim lote As String = Componente(TransAct).Lote
         TransAct.Monto = 150.5D
         TransAct.RealizarConsulta()
         TransAct.ConfirmarTransaccion("F-0005")
