@@ -1001,7 +1001,8 @@ Public Class TransActLIB
 
     ''' <summary>
     ''' Returns True only when the component's ConfirmarTransaccion reports success. The component's
-    ''' message is left in Respuesta in both cases.
+    ''' message is left in Respuesta in both cases. Without an instance it returns False with the reason
+    ''' in Respuesta.
     ''' </summary>
     Public Function ConfirmarTransaccion(ByVal NroDoc As String) As Boolean
         Dim retorno As Boolean = False
@@ -1009,7 +1010,9 @@ Public Class TransActLIB
         bAprobado = False
         Try
             If IsNothing(ISOTransAct) Then
-                GrabarLog("ConfirmarTransaccion - No existe Instancia ISOTransAct")
+                sRespuesta = "No existe Instancia ISOTransAct"
+                GrabarLog("ConfirmarTransaccion - " & sRespuesta)
+                Exit Function
             End If
 
             Dim strLog As String
