@@ -1167,7 +1167,7 @@ Public Class TransActLIB
         ' transaction.
         Try
             ArchivoLOG = "C:\TransAct\TransActVS2010.log"
-            If Not File.Exists("C:\TransAct\TransActVS2010.log") Then  'VS2010
+            If Not File.Exists(ArchivoLOG) Then
                 Exit Sub
             End If
             ' Line format is "yyyy-MM-dd HH:mm:ss - VS1.3 - " followed by the message.
